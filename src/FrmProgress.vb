@@ -1,0 +1,3 @@
+Public Class FrmProgress
+
+End Class
