@@ -1,0 +1,30 @@
+-- Stand-in for SQL Server: the two databases the program works on, with a few rows on both
+-- sides of the delete conditions. Run once, when the data folder is empty.
+CREATE DATABASE Sp_dbv60sql;
+USE Sp_dbv60sql;
+CREATE TABLE Ｔ＿貸出 (生徒番号 int NULL, 学年 int NULL, 貸出年月日 datetime NULL);
+INSERT INTO Ｔ＿貸出 VALUES (101, 6, '2019/06/10 10:00:00');
+INSERT INTO Ｔ＿貸出 VALUES (102, 3, '2021/10/05 12:30:00');
+INSERT INTO Ｔ＿貸出 VALUES (103, 1, '2021/10/05 12:30:00');
+INSERT INTO Ｔ＿貸出 VALUES (104, 5, '2023/05/20 09:00:00');
+INSERT INTO Ｔ＿貸出 VALUES (105, 2, '2025/07/01 15:00:00');
+CREATE TABLE Ｔ＿生徒 (生徒番号 int NULL);
+INSERT INTO Ｔ＿生徒 VALUES (101);
+INSERT INTO Ｔ＿生徒 VALUES (105);
+CREATE TABLE Ｔ＿予約 (生徒番号 int NULL);
+INSERT INTO Ｔ＿予約 VALUES (105);
+CREATE TABLE Ｔ＿メッセージ (生徒番号 int NULL);
+INSERT INTO Ｔ＿メッセージ VALUES (5);
+INSERT INTO Ｔ＿メッセージ VALUES (105);
+CREATE TABLE Ｔ＿生徒_2019 (生徒番号 int NULL);
+INSERT INTO Ｔ＿生徒_2019 VALUES (101);
+CREATE TABLE Ｔ＿生徒_2020 (生徒番号 int NULL);
+INSERT INTO Ｔ＿生徒_2020 VALUES (101);
+CREATE TABLE Ｔ＿生徒_2024 (生徒番号 int NULL);
+INSERT INTO Ｔ＿生徒_2024 VALUES (105);
+CREATE DATABASE 未返却図書60sql;
+USE 未返却図書60sql;
+CREATE TABLE Ｔ＿貸出 (生徒番号 int NULL, 学年 int NULL, 貸出年月日 datetime NULL);
+INSERT INTO Ｔ＿貸出 VALUES (101, 6, '2020/02/14 11:00:00');
+INSERT INTO Ｔ＿貸出 VALUES (104, 4, '2023/11/11 14:00:00');
+INSERT INTO Ｔ＿貸出 VALUES (105, 2, '2025/09/01 10:00:00');
