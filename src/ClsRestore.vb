@@ -435,7 +435,9 @@ Public Class ClsRestore
         ' A progress message has the form "<n> パーセント処理されました。". For example, "25 パーセント処理されました。"
         ' gives idx 2 and pct 25. If idx is below 1, no number can precede the text, so the
         ' message is ignored.
-        Dim idx As Integer = e.Message.LastIndexOf(" パーセント処理されました。")
+        ' Under Mono e.Message repeats the text, so the message of the error itself is read.
+        Dim msg As String = e.Errors(e.Errors.Count - 1).Message
+        Dim idx As Integer = msg.LastIndexOf(" パーセント処理されました。")
 
         If (idx < 1) Then
             Return True
@@ -445,7 +447,7 @@ Public Class ClsRestore
         Try
             ' The leading text is converted to Integer. If that text is not numeric, the
             ' conversion throws and the message is skipped without moving the bar.
-            pct = e.Message.Substring(0, idx)
+            pct = msg.Substring(0, idx)
         Catch ex As Exception
             Return False
         End Try

@@ -348,12 +348,12 @@ Public Class FrmMain
 
       If objKashidashiKekka.strKekka = strErr Then
         ' Rows 0, 1 and 2 are the SetListView rows in the order added after LvKeika was cleared.
-        ' Row 0 shows only the latest condition's result, while errFlgRetry keeps the count of
-        ' every failure.
+        ' Once a condition fails, its row keeps 失敗, while errFlgRetry keeps the count of every
+        ' failure.
         Call EditListView(0, "Ｔ＿貸出", "失敗")
         errFlgRetry += 1
         Me.Cursor = Cursors.Default
-      Else
+      ElseIf LvKeika.Items(0).SubItems(2).Text <> "失敗" Then
         Call EditListView(0, "Ｔ＿貸出", "終了")
       End If
 
@@ -393,7 +393,7 @@ Public Class FrmMain
                 Call EditListView(2, "(未返却図書)Ｔ＿貸出", "失敗")
                 errFlgRetry += 1
                 Me.Cursor = Cursors.Default
-            Else
+            ElseIf LvKeika.Items(2).SubItems(2).Text <> "失敗" Then
                 Call EditListView(2, "(未返却図書)Ｔ＿貸出", "終了")
             End If
 
@@ -699,8 +699,9 @@ Public Class FrmMain
       If ErrorLogPath <> "" AndAlso File.Exists(ErrorLogPath) = True Then
         ' //エラーログ有りの時
         ' //メモ帳起動
+        ' The path is quoted, so that Mono's argument parsing keeps its "\" and spaces.
         Process.Start(New ProcessStartInfo With {.FileName = "notepad.exe",
-                                                 .Arguments = ErrorLogPath})
+                                                 .Arguments = """" & ErrorLogPath & """"})
       End If
   End Sub
 

@@ -17,6 +17,7 @@ Public Class Session
     Public Database As String = "master"
     Private loginDatabase As String = "master"
     Private instance As String = ""
+    Private closed As Boolean
 
     Public Sub New(client As TcpClient)
         Me.client = client
@@ -46,16 +47,24 @@ Public Class Session
                     Case Else : Exit Do
                 End Select
             Loop
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
+        Catch ex As Exception
+            If Not (TypeOf ex Is IOException OrElse TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException) Then Console.Error.WriteLine(ex)
         Finally
             Close()
         End Try
     End Sub
 
-    ''' <summary>Ends the session (KILL): the client sees its connection closed.</summary>
+    ''' <summary>Ends the session (KILL): the connection is reset, so a client's pool sees it is gone.</summary>
     Public Sub Close()
+        SyncLock Me
+            If closed Then Return
+            closed = True
+        End SyncLock
         Server.RemoveSession(Spid)
-        client?.Close()
+        If client IsNot Nothing Then
+            client.LingerState = New LingerOption(True, 0)
+            client.Close()
+        End If
         db?.Dispose()
     End Sub
 
