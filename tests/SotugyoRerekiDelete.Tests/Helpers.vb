@@ -73,14 +73,14 @@ Public Module Helpers
         End Using
     End Sub
 
-    ''' <summary>The first column of each row, as text ("" for NULL).</summary>
-    Public Function Query(database As String, sql As String) As List(Of String)
+    ''' <summary>One column of each row (the first unless named), as text ("" for NULL).</summary>
+    Public Function Query(database As String, sql As String, Optional column As Object = 0) As List(Of String)
         Dim values As New List(Of String)
         Using cn As New SqlConnection(New ClsDB().GetServerConnection(database)), cmd As New SqlCommand(sql, cn)
             cn.Open()
             Using reader = cmd.ExecuteReader()
                 While reader.Read()
-                    values.Add(Convert.ToString(reader(0)))
+                    values.Add(Convert.ToString(reader(column)))
                 End While
             End Using
         End Using
