@@ -17,6 +17,7 @@ Module Program
             Dim seed As New Session(Nothing)
             Dim failure = seed.Execute(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "seed.sql")), Nothing, False)
             If failure IsNot Nothing Then Console.Error.WriteLine("seed: " & failure)
+            seed.Close()
         End If
         For Each address In {IPAddress.Loopback, IPAddress.IPv6Loopback}
             Try

@@ -144,53 +144,19 @@ Public Class Session
         Database = found
     End Sub
 
-    ''' <summary>sp_executesql: the statement, its declarations, then the named values (nvarchar or int).</summary>
+    ''' <summary>sp_executesql: the statement, its declarations, then the named nvarchar values.</summary>
     Private Sub Rpc(p As Byte(), pos As Integer)
-        Dim nameLength = BitConverter.ToUInt16(p, pos)
-        Dim procedure = If(nameLength = &HFFFF, CStr(BitConverter.ToUInt16(p, pos + 2)), Encoding.Unicode.GetString(p, pos + 2, 2 * nameLength))
-        pos += If(nameLength = &HFFFF, 4, 2 + 2 * nameLength) + 2
+        pos += If(BitConverter.ToUInt16(p, pos) = &HFFFF, 4, 2 + 2 * BitConverter.ToUInt16(p, pos)) + 2
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While pos < p.Length
             Dim name = Encoding.Unicode.GetString(p, pos + 1, 2 * p(pos))
             pos += 1 + 2 * p(pos) + 1
-            Dim type = p(pos)
-            Dim value As Object = Nothing
-            If type = &HE7 OrElse type = &HEF Then
-                Dim maxLength = BitConverter.ToUInt16(p, pos + 1)
-                pos += 8
-                If maxLength = &HFFFF Then
-                    Dim total = BitConverter.ToInt64(p, pos)
-                    pos += 8
-                    If total <> -1 Then
-                        Dim text As New MemoryStream
-                        Do
-                            Dim chunk = BitConverter.ToInt32(p, pos)
-                            text.Write(p, pos + 4, chunk)
-                            pos += 4 + chunk
-                            If chunk = 0 Then Exit Do
-                        Loop
-                        value = Encoding.Unicode.GetString(text.ToArray())
-                    End If
-                Else
-                    Dim length = BitConverter.ToUInt16(p, pos)
-                    If length <> &HFFFF Then value = Encoding.Unicode.GetString(p, pos + 2, length)
-                    pos += 2 + If(length = &HFFFF, 0, length)
-                End If
-            ElseIf type = &H26 Then
-                Dim length = p(pos + 2)
-                If length > 0 Then value = If(length = 8, BitConverter.ToInt64(p, pos + 3), CLng(BitConverter.ToInt32(p, pos + 3)))
-                pos += 3 + length
-            Else
-                Throw New NotSupportedException("parameter type " & type)
-            End If
-            values.Add(New KeyValuePair(Of String, Object)(name.TrimStart("@"c), value))
+            If p(pos) <> &HE7 AndAlso p(pos) <> &HEF Then Throw New NotSupportedException("parameter type " & p(pos))
+            pos += 8
+            Dim length = BitConverter.ToUInt16(p, pos)
+            values.Add(New KeyValuePair(Of String, Object)(name.TrimStart("@"c), If(length = &HFFFF, Nothing, Encoding.Unicode.GetString(p, pos + 2, length))))
+            pos += 2 + If(length = &HFFFF, 0, length)
         End While
-        If procedure <> "10" AndAlso Not procedure.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
-            writer.Message(True, 2812, 16, "Could not find stored procedure '" & procedure & "'.")
-            writer.Done(&HFE, DoneError, 0, 0)
-            writer.Flush(True)
-            Return
-        End If
         Execute(CStr(values(0).Value), values.Skip(2).ToDictionary(Function(v) v.Key, Function(v) v.Value, StringComparer.OrdinalIgnoreCase), True)
     End Sub
 

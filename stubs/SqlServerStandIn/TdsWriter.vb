@@ -57,57 +57,34 @@ Public Class TdsWriter
         B(token) : U16(status) : U16(command) : I64(count)
     End Sub
 
-    ''' <summary>COLMETADATA and ROW tokens; each column is int, bigint, float or nvarchar by its values.</summary>
+    ''' <summary>COLMETADATA and ROW tokens; a column is int when all its values are whole numbers, else nvarchar.</summary>
     Public Sub Rows(names As List(Of String), values As List(Of Object()))
-        Dim kinds(names.Count - 1) As Char
+        Dim isInt(names.Count - 1) As Boolean
         For index = 0 To names.Count - 1
             Dim c = index
-            Dim column = values.Select(Function(r) r(c)).Where(Function(v) v IsNot Nothing AndAlso Not IsDBNull(v)).ToList()
-            If column.Count = 0 OrElse column.Any(Function(v) Not (TypeOf v Is Long OrElse TypeOf v Is Double)) Then
-                kinds(c) = "s"c
-            ElseIf column.Any(Function(v) TypeOf v Is Double) Then
-                kinds(c) = "f"c
-            ElseIf column.Any(Function(v) CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue) Then
-                kinds(c) = "l"c
-            Else
-                kinds(c) = "i"c
-            End If
+            isInt(c) = values.Any(Function(r) TypeOf r(c) Is Long) AndAlso values.All(Function(r) TypeOf r(c) Is Long OrElse IsDBNull(r(c)))
         Next
         B(&H81) : U16(names.Count)
         For c = 0 To names.Count - 1
             I32(0) : U16(1)
-            Select Case kinds(c)
-                Case "s"c : B(&HE7) : U16(8000) : Bytes({&H11, &H4, &HD0, 0, 0})
-                Case "f"c : B(&H6D) : B(8)
-                Case "l"c : B(&H26) : B(8)
-                Case Else : B(&H26) : B(4)
-            End Select
+            If isInt(c) Then
+                B(&H26) : B(4)
+            Else
+                B(&HE7) : U16(8000) : Bytes({&H11, &H4, &HD0, 0, 0})
+            End If
             BVarChar(names(c))
         Next
         For Each row In values
             B(&HD1)
             For c = 0 To names.Count - 1
-                Dim v = row(c)
-                Dim isNull = v Is Nothing OrElse IsDBNull(v)
-                Select Case kinds(c)
-                    Case "s"c
-                        If isNull Then
-                            U16(&HFFFF)
-                        Else
-                            Dim text = Encoding.Unicode.GetBytes(Convert.ToString(v))
-                            U16(text.Length) : Bytes(text)
-                        End If
-                    Case Else
-                        If isNull Then
-                            B(0)
-                        ElseIf kinds(c) = "f"c Then
-                            B(8) : Bytes(BitConverter.GetBytes(CDbl(v)))
-                        ElseIf kinds(c) = "l"c Then
-                            B(8) : I64(CLng(v))
-                        Else
-                            B(4) : I32(CInt(v))
-                        End If
-                End Select
+                If IsDBNull(row(c)) Then
+                    If isInt(c) Then B(0) Else U16(&HFFFF)
+                ElseIf isInt(c) Then
+                    B(4) : I32(CInt(row(c)))
+                Else
+                    Dim text = Encoding.Unicode.GetBytes(Convert.ToString(row(c)))
+                    U16(text.Length) : Bytes(text)
+                End If
             Next
         Next
     End Sub
