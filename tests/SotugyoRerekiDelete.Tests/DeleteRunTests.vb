@@ -84,7 +84,7 @@ Public Class DeleteRunTests
                                                           percents.Add(p.ProgressBar.Value)
                                                       End SyncLock
                                                   Next
-                                              Catch ex As InvalidOperationException
+                                              Catch ex As Exception
                                               End Try
                                               Thread.Sleep(20)
                                           End While
