@@ -8,11 +8,6 @@ Public Class DeleteRunTests
     Private Const Sp As String = "Sp_dbv60sql", Mihenkyaku As String = "未返却図書60sql"
     Private Const StudentTables As String = "SELECT name FROM sys.tables WHERE name LIKE 'Ｔ＿生徒_2%' ORDER BY name"
 
-    Private Sub Loans(database As String, values As String)
-        Exec(database, "DROP TABLE IF EXISTS Ｔ＿貸出;CREATE TABLE Ｔ＿貸出 (生徒番号 int NULL, 学年 int NULL, 貸出年月日 datetime NULL);" &
-             "INSERT INTO Ｔ＿貸出 VALUES " & values)
-    End Sub
-
     Private Function LoanNumbers(database As String) As List(Of String)
         Return Query(database, "SELECT 生徒番号 FROM Ｔ＿貸出 ORDER BY 生徒番号")
     End Function

@@ -92,4 +92,10 @@ Public Module Helpers
         Exec(database, "DROP TABLE IF EXISTS " & table & ";CREATE TABLE " & table & " (生徒番号 int NULL);" &
              String.Concat(numbers.Select(Function(n) "INSERT INTO " & table & " VALUES (" & If(n.HasValue, CStr(n), "NULL") & ");")))
     End Sub
+
+    ''' <summary>Makes Ｔ＿貸出 anew with the rows given as "(生徒番号, 学年, 貸出年月日), ...".</summary>
+    Public Sub Loans(database As String, values As String)
+        Exec(database, "DROP TABLE IF EXISTS Ｔ＿貸出;CREATE TABLE Ｔ＿貸出 (生徒番号 int NULL, 学年 int NULL, 貸出年月日 datetime NULL);" &
+             "INSERT INTO Ｔ＿貸出 VALUES " & values)
+    End Sub
 End Module

@@ -77,8 +77,7 @@ Public Class UpdateClassTests
                      list.GetList().Cast(Of ClsZyoken)().Select(Function(z) z.SqlWhereStr))
         Dim first = CType(list.GetList()(0), ClsZyoken)
         Assert.Equal("貸出年月日が2019年3月31日までの貸出データ", first.ZyokenSetumei)
-        Exec(Sp, "DROP TABLE IF EXISTS Ｔ＿貸出;CREATE TABLE Ｔ＿貸出 (生徒番号 int NULL, 学年 int NULL, 貸出年月日 datetime NULL);" &
-             "INSERT INTO Ｔ＿貸出 VALUES (1, 6, '2019/03/31 18:00:00'), (2, 1, '2019/04/01')")
+        Loans(Sp, "(1, 6, '2019/03/31 18:00:00'), (2, 1, '2019/04/01')")
         Assert.Equal("Ｔ＿貸出 1/1 成功", Summary(New ClsKashidashi().KashidashiUpDate(first.SqlWhereStr)))
         Assert.Equal({"2"}, Query(Sp, "SELECT 生徒番号 FROM Ｔ＿貸出"))
     End Sub
