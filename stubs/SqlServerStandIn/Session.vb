@@ -136,8 +136,7 @@ Public Class Session
     End Sub
 
     Private Sub UseDatabase(name As String)
-        Dim found = Server.Find(name)
-        If found Is Nothing Then Throw New SqlFault(911, "Database '" & name & "' does not exist. Make sure that the name is entered correctly.")
+        Dim found = Known(name)
         db.Dispose()
         db = Server.Open(found)
         writer.EnvChange(1, found, Database)
@@ -207,6 +206,11 @@ Public Class Session
         Return Value(s(If(s(i + 1).Text = "=" AndAlso i + 2 < s.Count, i + 2, i + 1)), parameters)
     End Function
 
+    ''' <summary>The file after DISK =, with trailing spaces dropped as Windows drops them.</summary>
+    Private Function Disk(s As List(Of Token), parameters As Dictionary(Of String, Object)) As String
+        Return After(s, "DISK", parameters).TrimEnd(" "c)
+    End Function
+
     Private Function Has(s As List(Of Token), word As String) As Boolean
         Return s.Exists(Function(t) t.IsWord(word))
     End Function
@@ -226,12 +230,12 @@ Public Class Session
             Server.Create(s(2).Text, True)
         ElseIf head = "BACKUP" Then
             Dim name = Known(s(2).Text)
-            Dim target = After(s, "DISK", parameters).TrimEnd(" "c)
+            Dim target = Disk(s, parameters)
             If second = "DATABASE" AndAlso Not target.Equals("NUL", StringComparison.OrdinalIgnoreCase) Then
                 BackupSets.Append(target, name, If(After(s, "NAME", parameters), ""), Has(s, "INIT"))
             End If
         ElseIf head = "RESTORE" AndAlso second = "HEADERONLY" Then
-            Dim sets = BackupSets.Read(After(s, "DISK", parameters).TrimEnd(" "c))
+            Dim sets = BackupSets.Read(Disk(s, parameters))
             writer.Rows(New List(Of String) From {"BackupName", "DatabaseName", "Position"},
                         sets.Select(Function(b, i) New Object() {b.Name, b.Database, CLng(i + 1)}).ToList())
             writer.Done(done, DoneMore Or DoneCount, &HC1, sets.Count)
@@ -354,7 +358,7 @@ Public Class Session
     ''' "n パーセント処理されました。" report every STATS percent, as a Japanese-language server sends them.
     ''' </summary>
     Private Sub Restore(s As List(Of Token), parameters As Dictionary(Of String, Object))
-        Dim path = After(s, "DISK", parameters).TrimEnd(" "c)
+        Dim path = Disk(s, parameters)
         Dim sets = BackupSets.Read(path)
         Dim position = CInt(If(After(s, "FILE", parameters), "1"))
         If position < 1 OrElse position > sets.Count Then Throw New SqlFault(3206, "Cannot find file ID " & position & " on device '" & path & "'.")
