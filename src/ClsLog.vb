@@ -3,8 +3,8 @@ Imports System.IO
 Imports System.Text
 
 ''' <summary>
-''' Appends one line per call to a log file on the desktop. The file is named by day of month, so
-''' the same file is reused and appended to on that day in later months.
+''' Appends one line per call to a log file on the desktop. The file is named by day of month; the
+''' file of tomorrow's day of month, left from an earlier month, is deleted first.
 ''' </summary>
 Public Class ClsLog
 
@@ -27,7 +27,7 @@ Public Class ClsLog
         logFile = DeskPath & "\卒業生履歴削除エラーLog" & dtNow.ToString("dd") & ".log"
         Try
             Dim oldFile As String
-            oldFile = DeskPath & "\卒業生履歴削除Log" & dtNow.AddDays(1).ToString("dd") & ".log"
+            oldFile = DeskPath & "\卒業生履歴削除エラーLog" & dtNow.AddDays(1).ToString("dd") & ".log"
 
             If System.IO.File.Exists(oldFile) Then
 

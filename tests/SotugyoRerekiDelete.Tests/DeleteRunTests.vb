@@ -107,6 +107,8 @@ Public Class DeleteRunTests
         Process.Start("chmod", "+x " & Path.Combine(bin, "notepad.exe")).WaitForExit()
         Dim searchPath = Environment.GetEnvironmentVariable("PATH")
         Environment.SetEnvironmentVariable("PATH", bin & ":" & searchPath)
+        Dim tomorrowsLog = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\卒業生履歴削除エラーLog" & Now.AddDays(1).ToString("dd") & ".log"
+        File.WriteAllText(tomorrowsLog, "")
         Try
             Using f = Prepare()
                 Exec(Mihenkyaku, "DROP TABLE Ｔ＿貸出")
@@ -121,6 +123,7 @@ Public Class DeleteRunTests
                 Next
                 Dim log = File.ReadAllText(opened)
                 Assert.Contains("過年度貸出テーブル更新処理中にエラーが発生しました。", File.ReadAllText(log, Encoding.GetEncoding("Shift-JIS")))
+                Assert.False(File.Exists(tomorrowsLog))
             End Using
         Finally
             Environment.SetEnvironmentVariable("PATH", searchPath)
