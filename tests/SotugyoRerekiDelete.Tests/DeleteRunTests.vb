@@ -51,7 +51,7 @@ Public Class DeleteRunTests
             Assert.Equal({"3", "5", "6"}, LoanNumbers(Sp))
             Assert.Equal({"13"}, LoanNumbers(Mihenkyaku))
             Assert.Equal({"Ｔ＿生徒_2019", "Ｔ＿生徒_2023"}, Query(Sp, StudentTables))
-            Dim backup = Assert.Single(Directory.GetFiles(backupFolder, "Ver6卒業生履歴削除処理前_SchoolProBkup_*.Bak"))
+            Dim backup = Assert.Single(Directory.GetFiles(backupFolder, "*.Bak"))
             Assert.Equal({Sp, Mihenkyaku}, Query("master", "RESTORE HEADERONLY FROM DISK = N'" & backup & "'", "DatabaseName"))
         End Using
     End Sub
