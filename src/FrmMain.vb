@@ -262,7 +262,8 @@ Public Class FrmMain
       Exit Sub
     End If
 
-    ' Empty when no school type was checked, since GetDelTaisyo then adds nothing.
+    ' Empty when no school type was checked, since GetDelTaisyo then adds nothing, and after
+    ' tbNendo_Validated refused the year.
     If _kashidashiDelZyokenList.Count = 0 Then
       MessageBox.Show("削除対象データが選択されていません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
       Exit Sub
@@ -727,12 +728,17 @@ Public Class FrmMain
         CtrlInit()
 
         '年度が正しくない場合の入力チェック
-        If (tbNendo.Text.Trim().Length <> 4) Then
+        ' Four digits that CInt can read: under Mono, Like "####" also passes full-width digits,
+        ' which IsNumeric refuses there.
+        If (tbNendo.Text.Trim().Length = 0) Then
+            tbNendo.Text = GetNendoNow.ToString
+        ElseIf Not (tbNendo.Text.Trim() Like "####" AndAlso IsNumeric(tbNendo.Text)) Then
             MessageBox.Show("処理年度（西暦）が正しく入力されていません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ' CmdStart refuses to run while this list is empty, so the last valid year's
+            ' conditions are not used.
+            _kashidashiDelZyokenList.Clear()
             tbNendo.Focus()
             Exit Sub
-        ElseIf (tbNendo.Text.Trim().Length = 0) Then
-            tbNendo.Text = GetNendoNow.ToString
         End If
 
         LvTaisyoInit()

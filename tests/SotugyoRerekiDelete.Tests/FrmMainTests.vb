@@ -64,10 +64,14 @@ Public Class FrmMainTests
 
     <Fact>
     Public Sub AYearNotOfFourDigitsIsRefusedAndListsNothing()
-        Using f = OpenMain(), boxes As New Dialogs
+        Using f = OpenMain(), boxes As New Dialogs(Function(text) DialogResult.Cancel)
             SetYear(f, "202")
             Assert.Equal({"エラー:処理年度（西暦）が正しく入力されていません。"}, boxes.Shown)
             Assert.Empty(f.LvTaisyo.Items)
+            f.CmdStart.PerformClick()
+            Assert.Equal("エラー:削除対象データが選択されていません。", boxes.Shown.Last())
+            SetYear(f, "20a4")
+            Assert.Equal("エラー:処理年度（西暦）が正しく入力されていません。", boxes.Shown.Last())
         End Using
     End Sub
 
