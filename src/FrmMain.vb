@@ -288,6 +288,8 @@ Public Class FrmMain
         Me.Cursor = Cursors.WaitCursor
 
         Dim dbBkupOK As Boolean = False
+        ' Cleared first, so that a run without a backup never restores an earlier run's file.
+        strBackUpFileName = ""
         If CkbBackup.Checked = True Then
             '// バックアップファイル名の設定
             Dim currDateTime As DateTime = DateTime.Now ' 現在日時を取得

@@ -57,12 +57,15 @@ Public Class DeleteRunTests
     End Sub
 
     <Fact>
-    Public Sub WithoutTheBackupBoxNoBackupIsMade()
+    Public Sub WithoutTheBackupBoxNoBackupIsMadeAndNoEarlierOneIsRestored()
         Using f = Prepare()
-            f.CkbBackup.Checked = False
             Start(f)
-            Assert.False(Directory.Exists(backupFolder))
-            Assert.Equal({"3", "5", "6"}, LoanNumbers(Sp))
+            f.CkbBackup.Checked = False
+            Loans(Sp, "(7, 6, '2018/06/01'), (NULL, 6, '2018/07/01')")
+            Dim shown = Start(f)
+            Assert.Single(Directory.GetFiles(backupFolder))
+            Assert.Contains("メッセージテーブル更新処理エラー:バックアップファイルが見つかりません。復元処理を中止します。FrmMain:Restore", shown)
+            Assert.Empty(LoanNumbers(Sp))
         End Using
     End Sub
 
@@ -153,6 +156,9 @@ Public Class DeleteRunTests
 
     <Fact>
     Public Sub AStudentTableWithoutAYearEndsTheDropsWithAFailure()
+        For Each table In Query(Sp, StudentTables)
+            Exec(Sp, "DROP TABLE " & table)
+        Next
         Students(Sp, "Ｔ＿生徒_2010", 1)
         Students(Sp, "Ｔ＿生徒_2abc", 1)
         Using New Dialogs
