@@ -135,6 +135,7 @@ Public Class ClsRestore
     Private Function CmdRestore(ByVal DBName As String) As Boolean
         Dim Result As Boolean = True
         Dim strSQL As String
+        Dim intFile As Integer = 0
 
 
         Try
@@ -150,7 +151,7 @@ Public Class ClsRestore
 
             ' bakDBList holds one entry per backup set, from the header read of this same file.
             ' With one set, that set is used. With two, the main database is expected in set 1 and
-            ' the second database in set 2.
+            ' the second database in set 2. With more, the last set of DBName, its newest, is used.
             DBCnt = bakDBList.Count
             If DBCnt = 1 Then
                 strSQL = strSQL & " WITH  FILE = 1,"
@@ -162,6 +163,11 @@ Public Class ClsRestore
                     strSQL = strSQL & " With  FILE = 2, "
                 End If
 
+            Else
+                For i As Integer = 0 To DBCnt - 1
+                    If String.Compare(DBName, bakDBList(i), True) = 0 Then intFile = i + 1
+                Next
+                strSQL = strSQL & " WITH  FILE = @File, "
             End If
 
             ' The logical and physical names come from the last GetLogicalAndPhysicalName call, so
@@ -193,6 +199,7 @@ Public Class ClsRestore
                 .Parameters.AddWithValue("@PhysicalDataName", strPhysicalDataName)
                 .Parameters.AddWithValue("@LogicalLogName", strLogicalLogName)
                 .Parameters.AddWithValue("@PhysicalLogName", strPhysicalLogName)
+                .Parameters.AddWithValue("@File", intFile)
                 ' The timeout is in seconds. A restore running past ten minutes fails.
                 .CommandTimeout = 600
                 .ExecuteNonQuery()

@@ -143,13 +143,18 @@ Public Class Session
         Database = found
     End Sub
 
-    ''' <summary>sp_executesql: the statement, its declarations, then the named nvarchar values.</summary>
+    ''' <summary>sp_executesql: the statement, its declarations, then the named nvarchar or int values.</summary>
     Private Sub Rpc(p As Byte(), pos As Integer)
         pos += If(BitConverter.ToUInt16(p, pos) = &HFFFF, 4, 2 + 2 * BitConverter.ToUInt16(p, pos)) + 2
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While pos < p.Length
             Dim name = Encoding.Unicode.GetString(p, pos + 1, 2 * p(pos))
             pos += 1 + 2 * p(pos) + 1
+            If p(pos) = &H26 Then ' INTN: its size, then the value's length (0 for NULL) and bytes
+                values.Add(New KeyValuePair(Of String, Object)(name.TrimStart("@"c), If(p(pos + 2) = 0, Nothing, CStr(BitConverter.ToInt32(p, pos + 3)))))
+                pos += 3 + p(pos + 2)
+                Continue While
+            End If
             If p(pos) <> &HE7 AndAlso p(pos) <> &HEF Then Throw New NotSupportedException("parameter type " & p(pos))
             pos += 8
             Dim length = BitConverter.ToUInt16(p, pos)

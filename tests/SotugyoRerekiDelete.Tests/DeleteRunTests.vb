@@ -70,6 +70,24 @@ Public Class DeleteRunTests
     End Sub
 
     <Fact>
+    Public Sub ARestoreTakesEachDatabasesNewestSetFromAFileOfMoreThanTwo()
+        Dim backup As New ClsDBBackUp, file = Path.Combine(backupFolder, "sets.Bak")
+        Loans(Sp, "(1, 6, '2018/06/01')")
+        Loans(Mihenkyaku, "(11, 6, '2017/01/01')")
+        backup.DB_BKUP(Sp, backupFolder, "sets.Bak")
+        backup.DB_BKUP(Mihenkyaku, backupFolder, "sets.Bak")
+        Loans(Sp, "(2, 6, '2018/06/01')")
+        backup.DB_BKUP(Sp, backupFolder, "sets.Bak")
+        Loans(Sp, "(3, 6, '2018/06/01')")
+        Loans(Mihenkyaku, "(12, 6, '2017/01/01')")
+        Using New Dialogs
+            Assert.True(New ClsRestore().Restore(file))
+        End Using
+        Assert.Equal({"2"}, LoanNumbers(Sp))
+        Assert.Equal({"11"}, LoanNumbers(Mihenkyaku))
+    End Sub
+
+    <Fact>
     Public Sub ADeleteThatRemovesMoreThanItCountedIsRestoredFromTheRunsBackup()
         Using f = Prepare(", (NULL, 6, '2018/07/01')")
             Dim percents As New List(Of Integer)
