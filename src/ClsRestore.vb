@@ -34,8 +34,8 @@ Public Class ClsRestore
 
 
     ''' <summary>
-    ''' Stops at the first failing step. If the second restore fails, the first database stays
-    ''' restored.
+    ''' Stops at the first failing step and closes the connection. If the second restore fails, the
+    ''' first database stays restored.
     ''' </summary>
     Public Function Restore(ByVal _strBackUpFile) As Boolean
         Dim Result As Boolean = True
@@ -47,17 +47,20 @@ Public Class ClsRestore
         ' The connection opened here stays open through the first database's steps. Once
         ' CmdRestore drops it, later steps reconnect using the ServerName found here.
         If (Not server(".\SCHOOLPRO")) Then
+            DBClose()
             Result = False
             Return Result
         End If
 
         If (Not dbv60_Restore()) Then
+            DBClose()
             Cursor.Current = Cursors.Arrow
             Result = False
             Return Result
         End If
 
         If (Not Mihenkyaku_Restore()) Then
+            DBClose()
             Cursor.Current = Cursors.Arrow
             Result = False
             Return Result
