@@ -127,6 +127,7 @@ Public Class ProgressBarControl
         thread.Start()
 
         startEvent.WaitOne()
+        startEvent.Close()
 
     End Sub
 
@@ -174,8 +175,13 @@ Public Class ProgressBarControl
         m_statusForm.Close()
     End Sub
 
+    ''' <summary>
+    ''' Without Show there is no form, and after Close the form's own thread disposes it.
+    ''' </summary>
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        Me.m_statusForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.m_statusForm.Dispose))
+        If Me.m_statusForm IsNot Nothing AndAlso Not closing Then
+            Me.m_statusForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.m_statusForm.Dispose))
+        End If
     End Sub
 
     Private Sub SetTitle()

@@ -88,6 +88,16 @@ Public Class DeleteRunTests
     End Sub
 
     <Fact>
+    Public Sub TheProgressDialogCanBeDisposedUnshownAndAfterClosing()
+        Using New ProgressBarControl
+        End Using
+        Dim progress As New ProgressBarControl
+        progress.Show()
+        progress.Close()
+        progress.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub ADeleteThatRemovesMoreThanItCountedIsRestoredFromTheRunsBackup()
         Using f = Prepare(", (NULL, 6, '2018/07/01')")
             Dim percents As New List(Of Integer)
