@@ -81,6 +81,7 @@ Public Class ClsKashidashi
             System.Windows.Forms.MessageBox.Show(ex.Message & "KashidashiUpDate", "貸出テーブル更新処理エラー", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
             objKekka.strKekka = "失敗"
             objKekka.LogExists = ClsLog.WriteTraceLog("貸出テーブル更新処理中にエラーが発生しました。", ex)
+        Finally
             If Not sqlDR Is Nothing Then
                 sqlDR.Close()
             End If

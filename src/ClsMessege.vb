@@ -23,8 +23,7 @@ Public Class ClsMessege
         objKekka.TableName = "Ｔ＿メッセージ"
         Try
 
-            ' The connection is opened only when closed, so later calls on the same instance reuse
-            ' an open connection.
+            ' The connection is opened on each call and closed again in Finally.
             If SqlCn.State = ConnectionState.Closed Then
                 SqlCn.ConnectionString = objDB.GetServerConnection("")
                 SqlCn.Open()
@@ -83,10 +82,11 @@ Public Class ClsMessege
             End If
 
         Catch ex As Exception
-            ' Any error returns 失敗 together with the log path, and the connection is closed.
+            ' Any error returns 失敗 together with the log path.
             System.Windows.Forms.MessageBox.Show(ex.Message & "MessegeUpDate", "メッセージテーブル更新処理エラー", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
             objKekka.strKekka = "失敗"
             objKekka.LogExists = ClsLog.WriteTraceLog("メッセージテーブル更新処理中にエラーが発生しました。", ex)
+        Finally
             If Not sqlDR Is Nothing Then
                 sqlDR.Close()
             End If

@@ -83,8 +83,7 @@ Public Class ClsSeito
             objKekkaInfo.strKekka = "失敗"
             objKekkaInfo.LogExists = ClsLog.WriteTraceLog("生徒テーブル更新処理中にエラーが発生しました。", ex)
 
-            ' Cleanup happens only on failure. After a success, the connection stays open in this
-            ' instance.
+        Finally
             If sqlDR IsNot Nothing Then
                 sqlDR.Close()
             End If

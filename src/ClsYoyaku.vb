@@ -84,8 +84,7 @@ Public Class ClsYoyaku
             objKekkaInfo.strKekka = "失敗"
             objKekkaInfo.LogExists = ClsLog.WriteTraceLog("予約テーブル更新処理中にエラーが発生しました。", ex)
 
-            ' Cleanup happens only on failure. After a success, the connection stays open in this
-            ' instance.
+        Finally
             If sqlDR IsNot Nothing Then
                 sqlDR.Close()
             End If
