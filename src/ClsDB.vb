@@ -1,9 +1,9 @@
 Public Class ClsDB
 
-    'DBのログインID
-    Private UserID As String = "sa"
-    'DBのログインパスワード
-    Private Password As String = "<DB_PASSWORD>"
+    'DBのログインID (App.config)
+    Private UserID As String = ConfigurationManager.AppSettings("UserID")
+    'DBのログインパスワード (App.config)
+    Private Password As String = ConfigurationManager.AppSettings("Password")
 
     '利用するデータベース名称　この処理では時点情報を使用しないため不使用
     Private DBName As String = "Sp_dbv60sql"

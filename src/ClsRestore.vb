@@ -483,7 +483,7 @@ Public Class ClsRestore
         If (SqlCn Is Nothing) Then
             Dim strMasterCon As String = ""
 
-            strMasterCon = "Data Source = " & strServerName & ";User ID = sa;Password = YOUR_PASSWORD;Connect Timeout=60;"
+            strMasterCon = "Data Source = " & strServerName & ";User ID = " & ConfigurationManager.AppSettings("UserID") & ";Password = " & ConfigurationManager.AppSettings("RestorePassword") & ";Connect Timeout=60;"
             SqlCn = New SqlClient.SqlConnection(strMasterCon)
             SqlCn.Open()
         End If
