@@ -16,9 +16,7 @@ Public Class DeleteRunTests
     Private Function Prepare(Optional moreLoans As String = "") As FrmMain
         Loans(Sp, "(1, 6, '2018/06/01'), (2, 3, '2019/10/01 10:00:00'), (3, 1, '2019/10/01'), (4, 4, '2021/05/01'), (5, 3, '2021/05/01'), (6, 6, '2023/05/01')" & moreLoans)
         Loans(Mihenkyaku, "(11, 6, '2017/01/01'), (12, 5, '2020/06/01'), (13, 2, '2020/06/01')")
-        For Each table In Query(Sp, StudentTables)
-            Exec(Sp, "DROP TABLE " & table)
-        Next
+        DropYearTables(Sp)
         For Each nendo In {2017, 2018, 2019, 2023}
             Students(Sp, "Ｔ＿生徒_" & nendo, 1)
         Next
@@ -184,9 +182,7 @@ Public Class DeleteRunTests
 
     <Fact>
     Public Sub AStudentTableWithoutAYearEndsTheDropsWithAFailure()
-        For Each table In Query(Sp, StudentTables)
-            Exec(Sp, "DROP TABLE " & table)
-        Next
+        DropYearTables(Sp)
         Students(Sp, "Ｔ＿生徒_2010", 1)
         Students(Sp, "Ｔ＿生徒_2abc", 1)
         Using New Dialogs

@@ -87,6 +87,13 @@ Public Module Helpers
         Return values
     End Function
 
+    ''' <summary>Drops the past-year student tables (Ｔ＿生徒_2…).</summary>
+    Public Sub DropYearTables(database As String)
+        For Each table In Query(database, "SELECT name FROM sys.tables WHERE name LIKE 'Ｔ＿生徒_2%'")
+            Exec(database, "DROP TABLE " & table)
+        Next
+    End Sub
+
     ''' <summary>Makes a table anew with one int column 生徒番号 holding the values given (Nothing for NULL).</summary>
     Public Sub Students(database As String, table As String, ParamArray numbers As Integer?())
         Exec(database, "DROP TABLE IF EXISTS " & table & ";CREATE TABLE " & table & " (生徒番号 int NULL);" &

@@ -33,9 +33,7 @@ Public Class UpdateClassTests
 
     <Fact>
     Public Sub KanendoSeitoShiftsEveryYearTableAndFailsWhereANumberIsNull()
-        For Each table In Query(Sp, "SELECT name FROM sys.tables WHERE name LIKE 'Ｔ＿生徒_2%'")
-            Exec(Sp, "DROP TABLE " & table)
-        Next
+        DropYearTables(Sp)
         Students(Sp, "Ｔ＿生徒_2019", 1)
         Students(Sp, "Ｔ＿生徒_2020", 2, Nothing)
         Dim results = New ClsKanendoSeito().KanendoSeitoUpDate(1000).GetList().Cast(Of ClsKekka)()
