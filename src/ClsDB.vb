@@ -38,12 +38,10 @@ Public Class ClsDB
     ''' <returns></returns>
     ''' <remarks>文字列のサーバー接続文字列取得処理</remarks>
     Public Function GetServerConnection(Optional ByVal _DBName As String = "") As String
-        Dim Str1 As String
         SetDB(_DBName)
         ServerName = "(local)" & "\" & InstanceName
         Password = Getpass()
-        Str1 = GetConnection(ServerName, DBName, UserID, Password)
-        Return Str1
+        Return GetConnection(ServerName, DBName, UserID, Password)
     End Function
 
     ''' <summary>

@@ -97,7 +97,6 @@ Public Class ClsKanendoSeito
                     ' count(生徒番号) skips NULLs but the UPDATE touches every row. A table with NULL
                     ' 生徒番号 rows therefore ends up as 失敗.
                     objKekka.TaisyoCnt = CInt(sqlDR("KSEITOCNT"))
-                    iTaisyoCnt = 0
                     ' These copies let the error handler report the counts for the table in
                     ' progress.
                     iTaisyoCnt = CInt(sqlDR("KSEITOCNT"))
@@ -117,7 +116,6 @@ Public Class ClsKanendoSeito
                     .CommandText = UpSql
                     .CommandTimeout = 600
                     objKekka.KekkaCnt = .ExecuteNonQuery()
-                    iKekkaCnt = 0
                     iKekkaCnt = objKekka.KekkaCnt
                 End With
 
@@ -241,7 +239,6 @@ Public Class ClsKanendoSeito
                         ' COUNT always returns one row, so here TaisyoCnt means one table to drop,
                         ' not a row count.
                         objKekka.TaisyoCnt = 1
-                        iTaisyoCnt = 0
                         iTaisyoCnt = 1
                     End If
 
@@ -258,7 +255,6 @@ Public Class ClsKanendoSeito
                         .CommandText = UpSql
                         .CommandTimeout = 600
                         objKekka.KekkaCnt = .ExecuteNonQuery()
-                        iKekkaCnt = 0
                         ' ExecuteNonQuery returns -1 for DROP TABLE. It is mapped to 1 so that it
                         ' matches TaisyoCnt and the result reads 成功.
                         If objKekka.KekkaCnt = -1 Then

@@ -268,8 +268,6 @@ Public Class ClsRestore
                 Dim strSQL2 As String = "KILL " & sqlDt.Rows(i).Item(0)
 
                 SqlCmd = New SqlClient.SqlCommand(strSQL2, SqlCn)
-                With SqlCmd
-                End With
 
                 sqlDA2 = New SqlDataAdapter
                 sqlDA2.SelectCommand = SqlCmd

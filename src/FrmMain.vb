@@ -96,7 +96,6 @@ Public Class FrmMain
   ''' <returns>現在年度</returns>
   ''' <remarks></remarks>
   Private Function GetNendoNow() As Integer
-    Dim wDate As DateTime = DateTime.Now '// 現在日時
     Dim year As Integer = DateTime.Now.Year '// 現在年度(西暦）
     Dim nowYear As Integer
 
@@ -343,8 +342,6 @@ Public Class FrmMain
 
     Call SetListView("Ｔ＿貸出")
     For Each kashidashiDel As String In _kashidashiDelZyokenList
-      objKashidashiKekka = New ClsKekka
-
       Dim objKashidashi As New ClsKashidashi
       objKashidashiKekka = objKashidashi.KashidashiUpDate(kashidashiDel)
       Call DG_DataSet(objKashidashiKekka)
@@ -366,7 +363,6 @@ Public Class FrmMain
     '//過年度生徒データの削除
     Call SetListView("(過年度)Ｔ＿生徒")
 
-    objKanendoSeitoKekkaList = New ClsKekkaList
     Dim objKanendoSeitoDel As New ClsKanendoSeito
     objKanendoSeitoKekkaList = objKanendoSeitoDel.KanendoSeitoDelete(_kanendoSeitoDelKijunNendo)
     ' Must run before the check below, because it resets and recounts KanendoSeitoErrCnt.
@@ -385,8 +381,6 @@ Public Class FrmMain
     '//過年度貸出データの削除
     Call SetListView("(未返却図書)Ｔ＿貸出")
     For Each kanendoKashidashiDel As String In _kanendoKashidashiDelZyokenList
-
-      objKanendoKashidashiKekka = New ClsKekka
 
       Dim objKanendoKashidashi As New ClsKanendoKashidashi
             objKanendoKashidashiKekka = objKanendoKashidashi.NendoKashidashiUpDate(kanendoKashidashiDel)
