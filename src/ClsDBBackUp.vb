@@ -18,7 +18,6 @@ Public Class ClsDBBackUp
         Dim objDB As New ClsDB
         Dim BkFileName As String = ""
         Dim strINIT As String = "INIT"
-        Dim ex As Exception
 
         'データフォルダの存在チェック
         '存在しなければ作成する
@@ -32,7 +31,7 @@ Public Class ClsDBBackUp
             End If
 
 
-        Catch ex
+        Catch ex As Exception
             MessageBox.Show(ex.Message & "DB_BKUP:フォルダ作成", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             ClsLog.WriteTraceLog("バックアップフォルダ作成中にエラーが発生しました。ClsDBBackUP DB_BKUP:フォルダ作成", ex)
             RtnBl = False
@@ -66,7 +65,7 @@ Public Class ClsDBBackUp
 
             Return RtnBl
 
-        Catch ex
+        Catch ex As Exception
 
             MessageBox.Show(ex.Message & "DB_BKUP:バックアップ", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             RtnBl = False

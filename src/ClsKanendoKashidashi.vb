@@ -15,8 +15,6 @@ Public Class ClsKanendoKashidashi
         Dim strDelete As String = ""
         Dim objKekka As New ClsKekka
 
-        Dim ex As Exception
-
         objKekka.TableName = "(未返却図書)Ｔ＿貸出"
         objKekka.WhereZyoken = pWhereStr
 
@@ -66,7 +64,7 @@ Public Class ClsKanendoKashidashi
             Else
                 objKekka.strKekka = "失敗"
             End If
-        Catch ex
+        Catch ex As Exception
 
             MessageBox.Show(ex.Message & "NendoKashidashiUpDate", "過年度貸出テーブル更新処理エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             objKekka.strKekka = "失敗"

@@ -1,7 +1,6 @@
 Imports System
 Imports System.Collections
 Imports System.Data.SqlClient
-Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Works on the yearly student tables found by name. One method shifts their 生徒番号 and the other
