@@ -46,7 +46,7 @@ Public Class ClsRestore
 
         ' The connection opened here stays open through the first database's steps. Once
         ' CmdRestore drops it, later steps reconnect using the ServerName found here.
-        If (Not server(".\SCHOOLPRO")) Then
+        If (Not server(".\" & InstanceName)) Then
             DBClose()
             Result = False
             Return Result
@@ -160,9 +160,9 @@ Public Class ClsRestore
                 strSQL = strSQL & " WITH  FILE = 1,"
 
             ElseIf DBCnt = 2 Then
-                If String.Compare(DBName, "Sp_dbv60sql", True) = 0 Then
+                If String.Compare(DBName, objDB.GetDefaultDBName, True) = 0 Then
                     strSQL = strSQL & " With  FILE = 1, "
-                ElseIf String.Compare(DBName, "未返却図書60sql", True) = 0 Then
+                ElseIf String.Compare(DBName, objDB.GetKanendoDBName, True) = 0 Then
                     strSQL = strSQL & " With  FILE = 2, "
                 End If
 
@@ -495,7 +495,7 @@ Public Class ClsRestore
 
 
     ''' <summary>
-    ''' Looks for linked server rows whose name contains "SCHOOLPRO". If several match, the last one
+    ''' Looks for linked server rows whose name contains InstanceName. If several match, the last one
     ''' read wins. If none match, ServerName stays "" while the result is still True.
     ''' </summary>
     Private Function server(ByVal str As String) As Boolean
@@ -517,7 +517,7 @@ Public Class ClsRestore
             End With
 
             While (sqlDR.Read())
-                If (sqlDR("srvname").ToString.Contains("SCHOOLPRO") = True) Then
+                If (sqlDR("srvname").ToString.Contains(InstanceName) = True) Then
                     ServerName = sqlDR("srvname").ToString
                 End If
             End While
