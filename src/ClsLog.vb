@@ -48,11 +48,11 @@ Public Class ClsLog
 
         ' Each entry starts with a timestamp and a tab. With an exception, the entry runs over
         ' several lines.
-        Dim sb As String = dtNow.ToString("yyyy/MM/dd HH:mm:ss") & vbTab & msg
+        Dim entry As String = dtNow.ToString("yyyy/MM/dd HH:mm:ss") & vbTab & msg
 
         '例外を指定されて場合
         If Not ex Is Nothing Then
-            sb = sb & vbCrLf & ex.ToString() & vbCrLf & ex.StackTrace
+            entry = entry & vbCrLf & ex.ToString() & vbCrLf & ex.StackTrace
         End If
 
         Dim sw As StreamWriter = Nothing
@@ -60,7 +60,7 @@ Public Class ClsLog
             ' Opens in append mode with Shift-JIS encoding. For example, on the 5th this writes to
             ' "卒業生履歴削除エラーLog05.log".
             sw = New StreamWriter(logFile, True, System.Text.Encoding.GetEncoding("Shift-JIS"))
-            sw.WriteLine(sb)
+            sw.WriteLine(entry)
 
         Catch ex2 As Exception
             MessageBox.Show("ログ書き込み中にエラーが発生しました。" & ex2.Message, "ログ書き込みエラー", MessageBoxButtons.OK, MessageBoxIcon.Error)

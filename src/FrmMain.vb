@@ -26,7 +26,7 @@ Public Class FrmMain
     Private _kanendoKashidashiDelZyokenList As New List(Of String)
 
     ''' <summary>
-    ''' Setting rb1 raises SchoolKubunCheckedChenged, which builds the delete conditions. Without it
+    ''' Setting rb1 raises SchoolKubunCheckedChanged, which builds the delete conditions. Without it
     ''' the lists stay empty and CmdStart refuses to run.
     ''' </summary>
     Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -512,7 +512,7 @@ Public Class FrmMain
 
   End Sub
 
-  Private Sub GD_Style()
+  Private Sub DG_Style()
 
     Dim i As Integer = 0
 
@@ -548,7 +548,7 @@ Public Class FrmMain
     '// dataListはデータセット済なので
     ' その内容をグリッドに表示する
     DGKekka.DataSource = dataList
-    GD_Style()
+    DG_Style()
   End Sub
 
   ''' <summary>
@@ -702,7 +702,7 @@ Public Class FrmMain
       End If
   End Sub
 
-    Private Sub SchoolKubunCheckedChenged(sender As Object, e As EventArgs) Handles rb1.CheckedChanged, rb2.CheckedChanged, rb3.CheckedChanged
+    Private Sub SchoolKubunCheckedChanged(sender As Object, e As EventArgs) Handles rb1.CheckedChanged, rb2.CheckedChanged, rb3.CheckedChanged
         '//コントロール初期化
         CtrlInit()
 

@@ -81,7 +81,7 @@ Public Class ProgressBarControl
         Set(ByVal Value As Integer)
             _maximum = Value
             If Not Me.m_statusForm Is Nothing Then
-                Me.m_statusForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf SetProgressMaximun))
+                Me.m_statusForm.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf SetProgressMaximum))
             End If
         End Set
     End Property
@@ -190,7 +190,7 @@ Public Class ProgressBarControl
         End If
     End Sub
 
-    Private Sub SetProgressMaximun()
+    Private Sub SetProgressMaximum()
         If Not Me.m_statusForm Is Nothing And Not Me.m_statusForm.IsDisposed Then
             Me.m_statusForm.ProgressBar.Maximum = _maximum
         End If
