@@ -253,7 +253,6 @@ Public Class ClsRestore
                 .Parameters.AddWithValue("@DBName", If(DBName, String.Empty))
             End With
 
-            sqlDA1 = New SqlDataAdapter
             sqlDA1.SelectCommand = SqlCmd
 
             Dim sqlDt As New DataTable
