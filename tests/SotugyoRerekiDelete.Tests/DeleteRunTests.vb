@@ -6,11 +6,6 @@ Imports System.Threading
 Public Class DeleteRunTests
     Private ReadOnly backupFolder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString("N"))
     Private Const Sp As String = "Sp_dbv60sql", Mihenkyaku As String = "未返却図書60sql"
-    Private Const StudentTables As String = "SELECT name FROM sys.tables WHERE name LIKE 'Ｔ＿生徒_2%' ORDER BY name"
-
-    Private Function LoanNumbers(database As String) As List(Of String)
-        Return Query(database, "SELECT 生徒番号 FROM Ｔ＿貸出 ORDER BY 生徒番号")
-    End Function
 
     ''' <summary>Loans on both sides of each condition, and student tables of 2017, 2018, 2019 and 2023.</summary>
     Private Function Prepare(Optional moreLoans As String = "") As FrmMain
@@ -46,8 +41,8 @@ Public Class DeleteRunTests
             Assert.Equal({"Ｔ＿貸出 1/1 成功", "Ｔ＿貸出 1/1 成功", "Ｔ＿貸出 0/0 成功", "Ｔ＿貸出 1/1 成功",
                           "Ｔ＿生徒_2017 1/1 成功", "Ｔ＿生徒_2018 1/1 成功",
                           "(未返却図書)Ｔ＿貸出 1/1 成功", "(未返却図書)Ｔ＿貸出 0/0 成功", "(未返却図書)Ｔ＿貸出 1/1 成功", "(未返却図書)Ｔ＿貸出 0/0 成功"}, Results(f))
-            Assert.Equal({"3", "5", "6"}, LoanNumbers(Sp))
-            Assert.Equal({"13"}, LoanNumbers(Mihenkyaku))
+            Assert.Equal({"3", "5", "6"}, Numbers(Sp, "Ｔ＿貸出"))
+            Assert.Equal({"13"}, Numbers(Mihenkyaku, "Ｔ＿貸出"))
             Assert.Equal({"Ｔ＿生徒_2019", "Ｔ＿生徒_2023"}, Query(Sp, StudentTables))
             Dim backup = Assert.Single(Directory.GetFiles(backupFolder, "*.Bak"))
             Assert.Equal({Sp, Mihenkyaku}, Query("master", "RESTORE HEADERONLY FROM DISK = N'" & backup & "'", "DatabaseName"))
@@ -63,7 +58,7 @@ Public Class DeleteRunTests
             Dim shown = Start(f)
             Assert.Single(Directory.GetFiles(backupFolder))
             Assert.Contains("メッセージテーブル更新処理エラー:バックアップファイルが見つかりません。復元処理を中止します。FrmMain:Restore", shown)
-            Assert.Empty(LoanNumbers(Sp))
+            Assert.Empty(Numbers(Sp, "Ｔ＿貸出"))
         End Using
     End Sub
 
@@ -81,8 +76,8 @@ Public Class DeleteRunTests
         Using New Dialogs
             Assert.True(New ClsRestore().Restore(file))
         End Using
-        Assert.Equal({"2"}, LoanNumbers(Sp))
-        Assert.Equal({"11"}, LoanNumbers(Mihenkyaku))
+        Assert.Equal({"2"}, Numbers(Sp, "Ｔ＿貸出"))
+        Assert.Equal({"11"}, Numbers(Mihenkyaku, "Ｔ＿貸出"))
     End Sub
 
     <Fact>
@@ -122,8 +117,8 @@ Public Class DeleteRunTests
             Assert.Contains("確認:卒業生履歴データ削除に失敗した処理があります。" & vbCrLf & "バックアップから復元しますか？", shown)
             Assert.Equal("復元:データ復元が完了しました。エラーログを確認し問題解決後に再度実行してください。", shown.Last())
             Assert.Contains(percents, Function(p) p > 0 AndAlso p < 100)
-            Assert.Equal({"", "1", "2", "3", "4", "5", "6"}, LoanNumbers(Sp))
-            Assert.Equal({"11", "12", "13"}, LoanNumbers(Mihenkyaku))
+            Assert.Equal({"", "1", "2", "3", "4", "5", "6"}, Numbers(Sp, "Ｔ＿貸出"))
+            Assert.Equal({"11", "12", "13"}, Numbers(Mihenkyaku, "Ｔ＿貸出"))
             Assert.Equal({"Ｔ＿生徒_2017", "Ｔ＿生徒_2018", "Ｔ＿生徒_2019", "Ｔ＿生徒_2023"}, Query(Sp, StudentTables))
         End Using
     End Sub
@@ -166,7 +161,7 @@ Public Class DeleteRunTests
             Dim shown = Start(f, Function(text) If(text.StartsWith("事前バックアップに失敗"), DialogResult.Cancel, DialogResult.OK))
             Assert.Equal("質問:事前バックアップに失敗しました。" & vbCrLf & "処理を続行しますか？", shown.Last())
             Assert.Equal(2, shown.Where(Function(s) s.EndsWith("DB_BKUP:フォルダ作成")).Count())
-            Assert.Equal(6, LoanNumbers(Sp).Count)
+            Assert.Equal(6, Numbers(Sp, "Ｔ＿貸出").Count)
             Assert.Empty(f.LvKeika.Items)
         End Using
     End Sub
@@ -176,7 +171,7 @@ Public Class DeleteRunTests
         Using f = Prepare()
             f.tbNendo.Text = ""
             Assert.Equal({"エラー:年度が入力されていません。"}, Start(f))
-            Assert.Equal(6, LoanNumbers(Sp).Count)
+            Assert.Equal(6, Numbers(Sp, "Ｔ＿貸出").Count)
         End Using
     End Sub
 

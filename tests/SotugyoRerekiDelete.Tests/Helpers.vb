@@ -35,6 +35,9 @@ Public Class Dialogs
 End Class
 
 Public Module Helpers
+    ''' <summary>The past-year student tables (Ｔ＿生徒_2…), by name.</summary>
+    Public Const StudentTables As String = "SELECT name FROM sys.tables WHERE name LIKE 'Ｔ＿生徒_2%' ORDER BY name"
+
     ''' <summary>The main window as the program opens it, with the shrink on closing switched off.</summary>
     Public Function OpenMain() As FrmMain
         Dim f As New FrmMain
@@ -87,9 +90,14 @@ Public Module Helpers
         Return values
     End Function
 
-    ''' <summary>Drops the past-year student tables (Ｔ＿生徒_2…).</summary>
+    ''' <summary>The 生徒番号 of each row of the table, in order, as text ("" for NULL).</summary>
+    Public Function Numbers(database As String, table As String) As List(Of String)
+        Return Query(database, "SELECT 生徒番号 FROM " & table & " ORDER BY 生徒番号")
+    End Function
+
+    ''' <summary>Drops the past-year student tables.</summary>
     Public Sub DropYearTables(database As String)
-        For Each table In Query(database, "SELECT name FROM sys.tables WHERE name LIKE 'Ｔ＿生徒_2%'")
+        For Each table In Query(database, StudentTables)
             Exec(database, "DROP TABLE " & table)
         Next
     End Sub

@@ -2,10 +2,6 @@
 Public Class UpdateClassTests
     Private Const Sp As String = "Sp_dbv60sql"
 
-    Private Function Numbers(table As String) As List(Of String)
-        Return Query(Sp, "SELECT 生徒番号 FROM " & table & " ORDER BY 生徒番号")
-    End Function
-
     Private Function Summary(k As ClsKekka) As String
         Return k.TableName & " " & k.TaisyoCnt & "/" & k.KekkaCnt & " " & k.strKekka
     End Function
@@ -14,21 +10,21 @@ Public Class UpdateClassTests
     Public Sub SeitoShiftsEveryStudent()
         Students(Sp, "Ｔ＿生徒", 1, 2)
         Assert.Equal("Ｔ＿生徒 2/2 成功", Summary(New ClsSeito().SeitoUpDate(1000)))
-        Assert.Equal({"1001", "1002"}, Numbers("Ｔ＿生徒"))
+        Assert.Equal({"1001", "1002"}, Numbers(Sp, "Ｔ＿生徒"))
     End Sub
 
     <Fact>
     Public Sub YoyakuShiftsEveryReservation()
         Students(Sp, "Ｔ＿予約", 3)
         Assert.Equal("Ｔ＿予約 1/1 成功", Summary(New ClsYoyaku().YoyakuUpDate(1000)))
-        Assert.Equal({"1003"}, Numbers("Ｔ＿予約"))
+        Assert.Equal({"1003"}, Numbers(Sp, "Ｔ＿予約"))
     End Sub
 
     <Fact>
     Public Sub MessegeShiftsOnlyNumbersAboveSeven()
         Students(Sp, "Ｔ＿メッセージ", 5, 8, 9)
         Assert.Equal("Ｔ＿メッセージ 2/2 成功", Summary(New ClsMessege().MessegeUpDate(1000)))
-        Assert.Equal({"5", "1008", "1009"}, Numbers("Ｔ＿メッセージ"))
+        Assert.Equal({"5", "1008", "1009"}, Numbers(Sp, "Ｔ＿メッセージ"))
     End Sub
 
     <Fact>
@@ -38,8 +34,8 @@ Public Class UpdateClassTests
         Students(Sp, "Ｔ＿生徒_2020", 2, Nothing)
         Dim results = New ClsKanendoSeito().KanendoSeitoUpDate(1000).GetList().Cast(Of ClsKekka)()
         Assert.Equal({"Ｔ＿生徒_2019 1/1 成功", "Ｔ＿生徒_2020 1/2 失敗"}, results.Select(AddressOf Summary).OrderBy(Function(s) s))
-        Assert.Equal({"1001"}, Numbers("Ｔ＿生徒_2019"))
-        Assert.Equal({"", "1002"}, Numbers("Ｔ＿生徒_2020"))
+        Assert.Equal({"1001"}, Numbers(Sp, "Ｔ＿生徒_2019"))
+        Assert.Equal({"", "1002"}, Numbers(Sp, "Ｔ＿生徒_2020"))
     End Sub
 
     <Fact>
@@ -52,7 +48,7 @@ Public Class UpdateClassTests
     Public Sub AnEmptyTableSucceedsWithoutAnUpdate()
         Students(Sp, "Ｔ＿メッセージ", 7)
         Assert.Equal("Ｔ＿メッセージ 0/0 成功", Summary(New ClsMessege().MessegeUpDate(1000)))
-        Assert.Equal({"7"}, Numbers("Ｔ＿メッセージ"))
+        Assert.Equal({"7"}, Numbers(Sp, "Ｔ＿メッセージ"))
     End Sub
 
     <Fact>
@@ -77,6 +73,6 @@ Public Class UpdateClassTests
         Assert.Equal("貸出年月日が2019年3月31日までの貸出データ", first.ZyokenSetumei)
         Loans(Sp, "(1, 6, '2019/03/31 18:00:00'), (2, 1, '2019/04/01')")
         Assert.Equal("Ｔ＿貸出 1/1 成功", Summary(New ClsKashidashi().KashidashiUpDate(first.SqlWhereStr)))
-        Assert.Equal({"2"}, Query(Sp, "SELECT 生徒番号 FROM Ｔ＿貸出"))
+        Assert.Equal({"2"}, Numbers(Sp, "Ｔ＿貸出"))
     End Sub
 End Class
